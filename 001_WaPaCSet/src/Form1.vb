@@ -167,7 +167,7 @@ Public Class Form1
 
         ' DirList.txt and the startup shortcut target are both resolved against the folder holding
         ' this executable.
-        Assembly = System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase
+        Assembly = System.Reflection.Assembly.GetExecutingAssembly().Location
         CurrentFolder = System.IO.Path.GetDirectoryName(Assembly)
 
         ' The order matters. LoadConfig enables the buttons from the count of SelectedFolders, and

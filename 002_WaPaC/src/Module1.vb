@@ -21,7 +21,7 @@ Module Module1
     Dim Minutes As Integer = 0
 
     Public Sub Main()
-        Assembly = System.Reflection.Assembly.GetExecutingAssembly.GetName().CodeBase
+        Assembly = System.Reflection.Assembly.GetExecutingAssembly.Location
         CurrentFolder = System.IO.Path.GetDirectoryName(Assembly)
 
         WPListLoad()
