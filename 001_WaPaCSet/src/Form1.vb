@@ -62,7 +62,6 @@ Public Class Form1
                 For i = 0 To SelectedFolders.Items.Count - 1
                     If SelectedFolders.Items.Item(i).Text = FullPath & CurrFolder & mylistitem.Text Then
                         mylistitem.Checked = True
-                        CheckedByMe = True
                     End If
                 Next i
 
@@ -382,9 +381,9 @@ Public Class Form1
 
         If FullPath = "\" Then CurrFolder = ""
 
-        ' DirectoryList pre-checks folders already in SelectedFolders and sets CheckedByMe. When
-        ' the flag is set, this handler skips the add/remove logic once and clears the flag, so a
-        ' restored check mark does not add the folder a second time.
+        ' DirectoryList pre-checks folders already in SelectedFolders before it adds them to
+        ' FolderList, which raises no ItemCheck, so a restored check mark adds no folder a second
+        ' time, every call here is a tap, and CheckedByMe stays False.
         If Not CheckedByMe Then
 
             ' The ".." entry can never be checked.
