@@ -12,4 +12,4 @@ gcc -shared -o stubs/lib/libaygshell.so stubs/lib/aygshell.o
 dotnet build WaPaC.slnx
 runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 HOME=$(mktemp -d) MONO_IOMAP=all LD_LIBRARY_PATH=$PWD/stubs/lib xvfb-run -a -s "-screen 0 240x320x24" \
-    mono "$runner" */tests/bin/Debug/net48/*.Tests.dll -noshadow -parallel none
+    mono "$runner" */tests/bin/Debug/net48/*.Tests.dll -noshadow -noappdomain -parallel none

@@ -237,20 +237,18 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub ExitAsksToSaveAChangedFolderList()
+        Dim tickAndExit As Action(Of String) =
+            Sub(name) Run(Sub(f)
+                              Tap(f, "tmp", "wapac-tests")
+                              Item(f, name).Checked = True
+                              Part(f, "ExitMenu").PerformClick()
+                          End Sub)
         Answer = DialogResult.No
-        Run(Sub(f)
-                Tap(f, "tmp", "wapac-tests")
-                Item(f, "a").Checked = True
-                Part(f, "ExitMenu").PerformClick()
-            End Sub)
+        tickAndExit("a")
         Assert.Equal({"The selected folders list changed. Do you want to save it?"}, Messages)
         Assert.False(File.Exists(DirList))
         Answer = DialogResult.Yes
-        Run(Sub(f)
-                Tap(f, "tmp", "wapac-tests")
-                Item(f, "b").Checked = True
-                Part(f, "ExitMenu").PerformClick()
-            End Sub)
+        tickAndExit("b")
         Assert.Equal({Pics & "\b"}, File.ReadAllLines(DirList))
         Messages.Clear()
         Run(Sub(f) Part(f, "ExitMenu").PerformClick())
