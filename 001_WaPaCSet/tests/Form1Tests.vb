@@ -23,8 +23,8 @@ Public Class Form1Tests
 
     ''' <summary>
     ''' Starts the program as Form1.Main does, runs the step on its form once it is open, then
-    ''' closes it unless the step did. Each message box is answered with Answer and its text kept
-    ''' in Messages.
+    ''' closes it unless the step did. Each message box is answered with Answer and its text, which
+    ''' Mono's MessageBox keeps in msgbox_text, kept in Messages.
     ''' </summary>
     Private Sub Run(ByVal stepOnForm As Action(Of Form))
         Dim failure As Exception = Nothing
