@@ -25,6 +25,8 @@ typedef struct {
  * before the strings. */
 #define HEADER 16
 #define TRIGGER 52
+/* The only kind of notification that is booked here. */
+#define CE_NOTIFICATION_TYPE_TIME 2
 
 static char lines[MAX_NOTIFICATIONS][LINE];
 
@@ -126,7 +128,7 @@ int CeGetUserNotification(intptr_t handle, uint32_t size, uint32_t *needed, unsi
 {
     static unsigned char strings[LINE * 2];
     SYSTEMTIME start = {0};
-    uint32_t info[] = {(uint32_t)handle, 0, 0, 0, TRIGGER, 2, 0, 0, 0};
+    uint32_t info[] = {(uint32_t)handle, 0, 0, 0, TRIGGER, CE_NOTIFICATION_TYPE_TIME, 0, 0, 0};
     int i = find(load(), handle);
     char *time = i < 0 ? NULL : strchr(lines[i], '\t');
     char *app = time ? strchr(time + 1, '\t') : NULL;
