@@ -123,8 +123,8 @@ Public Class Form1
         FolderList.Top = CreatedText.Height
         FolderList.Width = MaxWidth
         ' The ratio is form width over screen height. For example, 240 / 320 = 0.75 selects 0.45
-        ' and 0.2. A ratio between the bands, such as 0.65, or above 1 matches no case and leaves
-        ' both scales at 0.
+        ' and 0.2. Any other ratio, such as 0.65 or a landscape screen's 1.33, takes the smallest
+        ' scales, 0.4 and 0.15.
         Select Case MaxWidth / ScreenResolution
             Case 0.5 To 0.6
                 ScaleToAdd = 0.5
@@ -132,7 +132,7 @@ Public Class Form1
             Case 0.7 To 0.8
                 ScaleToAdd = 0.45
                 ScaleToAddForFolders = 0.2
-            Case 0.9 To 1
+            Case Else
                 ScaleToAdd = 0.4
                 ScaleToAddForFolders = 0.15
         End Select

@@ -109,6 +109,13 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub OpeningInLandscapeStillShowsBothFolderLists()
+        Dim forms As Object = GetType(Form1).Assembly.GetType("WaPaC_Set.My.MyProject").GetProperty("Forms", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+        forms.Form1.Width = 400
+        Run(Sub(f) Assert.True(Part(f, "FolderList").Top < Part(f, "SelectedFolders").Top And Part(f, "SelectedFolders").Bottom < Part(f, "IntervalText").Top))
+    End Sub
+
+    <Fact>
     Public Sub BrowsingOpensFoldersAndGoesUp()
         Run(Sub(f)
                 Tap(f, "tmp", "wapac-tests")
