@@ -118,10 +118,13 @@ Module Module1
 
 #Region "Change"
 
+    ''' <summary>
+    ''' A target whose picture is Nothing, drawn from a folder without pictures, keeps its wallpaper.
+    ''' </summary>
     Private Sub ChangeWallpaper(ByVal WM As Boolean, ByVal Sense As Boolean, ByVal S2U2 As Boolean, ByVal WMPic As String, ByVal SensePic As String, ByVal S2U2Pic As String)
         'Today
 
-        If WM Then
+        If WM And WMPic IsNot Nothing Then
             Dim a As UInteger = Nothing
             SHSetAsWatermark(IntPtr.Zero, WMPic, 2, a)
             ' Broadcast so running windows pick up the new watermark.
@@ -129,12 +132,12 @@ Module Module1
         End If
 
         'Sense
-        If Sense Then
+        If Sense And SensePic IsNot Nothing Then
             Registry.SetValue("HKEY_CURRENT_USER\Software\HTC\Manila", "HomeBackgroundPath", SensePic)
         End If
 
         'S2U2
-        If S2U2 Then
+        If S2U2 And S2U2Pic IsNot Nothing Then
             Registry.SetValue("HKEY_CURRENT_USER\Software\A_C\S2U2", "Wallpaper", S2U2Pic)
         End If
 

@@ -79,4 +79,20 @@ Public Class Module1Tests
         Assert.Null(Value(Manila, "HomeBackgroundPath"))
         Assert.Null(Value(S2U2, "Wallpaper"))
     End Sub
+
+    <Fact>
+    Public Sub AFolderWithoutPicturesChangesNoWallpaperAndStillBooksTheNextRun()
+        Directory.CreateDirectory("/tmp/wapac-run/empty")
+        Registry.CurrentUser.DeleteSubKeyTree(Manila, False)
+        Registry.CurrentUser.DeleteSubKeyTree(S2U2, False)
+        File.Delete(Path.Combine(Home, ".phone_today"))
+        File.Delete(Path.Combine(Home, ".phone_notifications"))
+        File.WriteAllLines(Path.Combine(Folder, "DirList.txt"), {"\tmp\wapac-run\empty"})
+        Options(1, 1, 1, 0)
+        RunWaPaC()
+        Assert.Null(Value(Manila, "HomeBackgroundPath"))
+        Assert.Null(Value(S2U2, "Wallpaper"))
+        Assert.False(File.Exists(Path.Combine(Home, ".phone_today")))
+        Assert.Contains(File.ReadAllLines(Path.Combine(Home, ".phone_notifications")), Function(b) b.Contains(Folder & "\WaPac.exe"))
+    End Sub
 End Class
