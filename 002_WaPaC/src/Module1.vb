@@ -47,9 +47,11 @@ Module Module1
     Private Function SelectPicture(ByVal FolderNumber As Integer) As String
         Randomize()
         ' Rnd is in [0,1), so this picks 0 to FolderNumber-1; with 3 folders, Rnd 0.99 gives
-        ' Int(2.97) = 2. With no folders loaded it reads FolderList(0), which is still Nothing.
+        ' Int(2.97) = 2. With no folders loaded it reads FolderList(0), which is still Nothing, and
+        ' there is no picture to return.
         Dim FolderSelected As Integer = CInt(Int(FolderNumber * Rnd()))
         Dim DirectoryPath As String = FolderList(FolderSelected)
+        If DirectoryPath Is Nothing Then Return Nothing
         Dim ResultsList(10000) As String
         Dim ArrayNumber As Integer = 0
         Dim FileNumber As Integer
@@ -84,7 +86,7 @@ Module Module1
     Private Sub WPListLoad()
         NumberofFolders = 0
         ' A missing or unreadable list is swallowed, leaving NumberofFolders at however many lines
-        ' were read.
+        ' were read. With none, no wallpaper changes, and the next run is still booked.
         Try
             Dim fs As FileStream = New FileStream(CurrentFolder & "\DirList.txt", FileMode.Open, FileAccess.Read)
             Dim RL As StreamReader = New StreamReader(fs)
