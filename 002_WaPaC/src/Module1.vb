@@ -108,7 +108,7 @@ Module Module1
     Private Sub LoadConfig()
         ' Only the watermark defaults to on when its value is absent; the other targets default to
         ' off.
-        TodayBack = Convert.ToBoolean(Registry.GetValue("HKEY_CURRENT_USER\Software\WaPaC", "TodayBack", 1))
+        TodayBack = Convert.ToBoolean(If(Registry.GetValue("HKEY_CURRENT_USER\Software\WaPaC", "TodayBack", 1), 1))
         ManilaBack = Convert.ToBoolean(Registry.GetValue("HKEY_CURRENT_USER\Software\WaPaC", "ManilaBack", 0))
         S2U2Back = Convert.ToBoolean(Registry.GetValue("HKEY_CURRENT_USER\Software\WaPaC", "S2U2", 0))
         Both = Convert.ToBoolean(Registry.GetValue("HKEY_CURRENT_USER\Software\WaPaC", "Both", 0))
