@@ -162,10 +162,10 @@ namespace SapScheduler
 
 		private int TerminationIndex(Byte[] buf, int start)
 		{
-			for (int i = start; i < buf.Length; i++)
+			for (int i = start; i < buf.Length; i += 2)
 			{
 				if (buf[i] == 0 && buf[i + 1] == 0)
-					return i + 1;
+					return i;
 			}
 			return buf.Length - 1;
 		}
