@@ -93,7 +93,7 @@ namespace SapScheduler
 			{
 				Year = (short)dt.Year;
 				Month = (short)dt.Month;
-				DayOfWeek = (short)(int)dt.DayOfWeek;
+				DayOfWeek = (short)dt.DayOfWeek;
 				Day = (short)dt.Day;
 				Hour = (short)dt.Hour;
 				Minute = (short)dt.Minute;
@@ -116,7 +116,7 @@ namespace SapScheduler
 			notificationTrigger.pArgs = appArgs;
 			notificationTrigger.StartTime = new SYSTEMTIME(scheduledTime);
 			notificationTrigger.EndTime = new SYSTEMTIME();
-			notificationTrigger.Size = (uint)Marshal.SizeOf((object)notificationTrigger);
+			notificationTrigger.Size = (uint)Marshal.SizeOf(notificationTrigger);
 			notificationHandle = CeSetUserNotificationEx(
 				IntPtr.Zero,
 				notificationTrigger,
@@ -126,17 +126,17 @@ namespace SapScheduler
 		public Scheduler(
 			string appPath)
 		{
-			ShowAllNotifications(appPath);
+			ClearNotifications(appPath);
 		}
 
-		private void ShowAllNotifications
+		private void ClearNotifications
 			(string appPath)
 		{
-			int bytesNeeded;
-			CeGetUserNotificationHandles(null, 0, out bytesNeeded);
-			IntPtr[] notificationHandles = new IntPtr[bytesNeeded];
+			int handlesNeeded;
+			CeGetUserNotificationHandles(null, 0, out handlesNeeded);
+			IntPtr[] notificationHandles = new IntPtr[handlesNeeded];
 			CeGetUserNotificationHandles(notificationHandles,
-				bytesNeeded, out bytesNeeded);
+				handlesNeeded, out handlesNeeded);
 
 			int bufferSize;
 			foreach (IntPtr handle in notificationHandles)
