@@ -5,7 +5,7 @@ Imports System.Reflection
 Imports SapScheduler
 
 Module Module1
-    Dim Assembly As String
+    Dim AssemblyPath As String
     Dim CurrentFolder As String
 
     Dim TodayBack As Boolean
@@ -21,8 +21,8 @@ Module Module1
     Dim Minutes As Integer = 0
 
     Public Sub Main()
-        Assembly = System.Reflection.Assembly.GetExecutingAssembly.Location
-        CurrentFolder = System.IO.Path.GetDirectoryName(Assembly)
+        AssemblyPath = System.Reflection.Assembly.GetExecutingAssembly.Location
+        CurrentFolder = System.IO.Path.GetDirectoryName(AssemblyPath)
 
         WPListLoad()
         LoadConfig()
@@ -113,8 +113,7 @@ Module Module1
         S2U2Back = Convert.ToBoolean(Registry.GetValue("HKEY_CURRENT_USER\Software\WaPaC", "S2U2", 0))
         Both = Convert.ToBoolean(Registry.GetValue("HKEY_CURRENT_USER\Software\WaPaC", "Both", 0))
         ' A missing Interval means 5 minutes, and a stored 0 is also turned into 5.
-        Dim InttoAdd As Integer = Convert.ToInt16(Registry.GetValue("HKEY_CURRENT_USER\Software\WaPaC", "Interval", 5))
-        Minutes = InttoAdd
+        Minutes = Convert.ToInt16(Registry.GetValue("HKEY_CURRENT_USER\Software\WaPaC", "Interval", 5))
         If Minutes = 0 Then Minutes = 5
     End Sub
 
@@ -127,8 +126,8 @@ Module Module1
         'Today
 
         If WM And WMPic IsNot Nothing Then
-            Dim a As UInteger = Nothing
-            SHSetAsWatermark(IntPtr.Zero, WMPic, 2, a)
+            Dim Alpha As UInteger = Nothing
+            SHSetAsWatermark(IntPtr.Zero, WMPic, 2, Alpha)
             ' Broadcast so running windows pick up the new watermark.
             SendMessage(HWND_BROADCAST, WM_SETTINGCHANGE, 242, Nothing)
         End If
@@ -158,10 +157,10 @@ Module Module1
         'Creating Scheduler
         Dim Program As String = CurrentFolder & "\WaPac.exe"
         Dim Params As String = ""
-        Dim AddedTime As DateTime = DateTime.Now.AddMinutes(Convert.ToDouble(Minutes))
+        Dim AddedTime As DateTime = DateTime.Now.AddMinutes(Minutes)
 
-        Dim ProgramTask As New Scheduler(Program)
+        Dim CancelTimer As New Scheduler(Program)
         ' The next run is due Minutes after this run's current time.
-        Dim Task As New Scheduler(AddedTime, Program, Params)
+        Dim AlarmTimer As New Scheduler(AddedTime, Program, Params)
     End Sub
 End Module
