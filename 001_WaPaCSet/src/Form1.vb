@@ -9,7 +9,7 @@ Public Class Form1
     Private Shared Function SHSetAsWatermark(ByVal hWnd As IntPtr, ByVal lpszFile As String, ByVal iWhich As Integer, ByRef pdwAlpha As UInt32) As Boolean
     End Function
 
-    Private Assembly As String
+    Private AssemblyPath As String
     Private CurrentFolder As String
     Private Filelist(10000) As String
     Private NumberofPics As Integer = 0
@@ -38,7 +38,7 @@ Public Class Form1
         Dim diar1 As System.IO.DirectoryInfo()
         Dim mylistitem As ListViewItem
         Dim dra As System.IO.DirectoryInfo
-        Dim CurrFolder As String
+        Dim Separator As String
         Dim i As Integer
 
         FolderList.Columns.Item(0).Text = FullDirName
@@ -56,11 +56,11 @@ Public Class Form1
             ' These names are compared exactly, so they are case-sensitive.
             If dra.Name <> "Windows" And dra.Name <> "Program Files" And dra.Name <> "Application Data" And dra.Name <> "ConnMgr" And dra.Name <> "Documents and Settings" And dra.Name <> "Temp" Then 'Don't add the SYSTEM folders
                 mylistitem = New ListViewItem(dra.Name) 'Create a ListViewItem of every folder
-                CurrFolder = "\"
-                If FullPath = "\" Then CurrFolder = ""
+                Separator = "\"
+                If FullPath = "\" Then Separator = ""
 
                 For i = 0 To SelectedFolders.Items.Count - 1
-                    If SelectedFolders.Items.Item(i).Text = FullPath & CurrFolder & mylistitem.Text Then
+                    If SelectedFolders.Items.Item(i).Text = FullPath & Separator & mylistitem.Text Then
                         mylistitem.Checked = True
                     End If
                 Next i
@@ -74,7 +74,7 @@ Public Class Form1
     ''' Options are always saved. The folder list is saved only if it changed, is not empty, and the
     ''' user agrees.
     ''' </summary>
-    Private Sub MenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExitMenu.Click
+    Private Sub ExitMenu_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExitMenu.Click
 
         SaveConfig()
 
@@ -91,7 +91,7 @@ Public Class Form1
     ''' <summary>
     ''' This handles ItemActivate, and with OneClick activation a single tap opens a folder.
     ''' </summary>
-    Private Sub FolderList_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles FolderList.ItemActivate
+    Private Sub FolderList_ItemActivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles FolderList.ItemActivate
         If FolderList.SelectedIndices.Count <> 0 Then
             If FolderList.Items(FolderList.SelectedIndices.Item(0)).Text = ".." Then
                 ' Moving up cuts at the last backslash. For example, "\Storage Card\DCIM" becomes
@@ -104,28 +104,28 @@ Public Class Form1
                 ' At the root the separator is empty, so "\" & "" & "DCIM" gives "\DCIM" and not
                 ' "\\DCIM". Paths built here must match the text stored in SelectedFolders
                 ' exactly.
-                Dim CurrFolder As String = "\"
-                If FullPath = "\" Then CurrFolder = ""
-                FullPath = FullPath & CurrFolder & FolderList.Items(FolderList.SelectedIndices.Item(0)).Text 'Update the path
+                Dim Separator As String = "\"
+                If FullPath = "\" Then Separator = ""
+                FullPath = FullPath & Separator & FolderList.Items(FolderList.SelectedIndices.Item(0)).Text 'Update the path
                 DirectoryList(FullPath)
             End If
         End If
     End Sub
 
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim MaxWidth As Integer = Me.Width, HPC As Integer = Me.Height
+        Dim MaxWidth As Integer = Me.Width, MaxHeight As Integer = Me.Height
         ' This is a gap of 3% of the form height, used between controls. For example, Round(268 *
         ' 0.03) = 8.
-        Dim WidthPercentage As Byte = Math.Round(HPC * 0.03)
-        Dim ScaleToAdd As Double = 0, ScaleToAddForFolders As Double = 0, ScreenResolution As Integer
+        Dim Gap As Byte = Math.Round(MaxHeight * 0.03)
+        Dim ScaleToAdd As Double = 0, ScaleToAddForFolders As Double = 0, ScreenHeight As Integer
 
-        ScreenResolution = Screen.PrimaryScreen.Bounds.Height
+        ScreenHeight = Screen.PrimaryScreen.Bounds.Height
         FolderList.Top = CreatedText.Height
         FolderList.Width = MaxWidth
         ' The ratio is form width over screen height. For example, 240 / 320 = 0.75 selects 0.45
         ' and 0.2. Any other ratio, such as 0.65 or a landscape screen's 1.33, takes the smallest
         ' scales, 0.4 and 0.15.
-        Select Case MaxWidth / ScreenResolution
+        Select Case MaxWidth / ScreenHeight
             Case 0.5 To 0.6
                 ScaleToAdd = 0.5
                 ScaleToAddForFolders = 0.25
@@ -137,13 +137,13 @@ Public Class Form1
                 ScaleToAddForFolders = 0.15
         End Select
 
-        FolderList.Height = Math.Round(HPC * ScaleToAdd)
+        FolderList.Height = Math.Round(MaxHeight * ScaleToAdd)
         FolderList.Left = 0
 
         SelectedFolders.Top = FolderList.Top + FolderList.Height
-        SelectedFolders.Height = Math.Round(HPC * ScaleToAddForFolders)
+        SelectedFolders.Height = Math.Round(MaxHeight * ScaleToAddForFolders)
 
-        IntervalText.Top = SelectedFolders.Height + SelectedFolders.Top + (WidthPercentage + 5)
+        IntervalText.Top = SelectedFolders.Height + SelectedFolders.Top + (Gap + 5)
         IntervalText.Left = Math.Round(MaxWidth / 2) + 5
         IntervalText.Width = Math.Round(MaxWidth / 2) - 10
 
@@ -156,7 +156,7 @@ Public Class Form1
 
         ScheduleButton.Left = 5
         ScheduleButton.Width = Math.Round(MaxWidth / 2) - 10
-        ScheduleButton.Top = SaveButton.Top + SaveButton.Height + WidthPercentage
+        ScheduleButton.Top = SaveButton.Top + SaveButton.Height + Gap
 
         Minutes.Top = IntervalText.Top + IntervalText.Height
         Minutes.Width = Math.Round(MaxWidth * 0.25)
@@ -166,8 +166,8 @@ Public Class Form1
 
         ' DirList.txt and the startup shortcut target are both resolved against the folder holding
         ' this executable.
-        Assembly = System.Reflection.Assembly.GetExecutingAssembly().Location
-        CurrentFolder = System.IO.Path.GetDirectoryName(Assembly)
+        AssemblyPath = System.Reflection.Assembly.GetExecutingAssembly().Location
+        CurrentFolder = System.IO.Path.GetDirectoryName(AssemblyPath)
 
         ' The order matters. LoadConfig enables the buttons from the count of SelectedFolders, and
         ' DirectoryList pre-checks items against it, so the saved list must be loaded first.
@@ -297,7 +297,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveButton.Click
+    Private Sub SaveButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveButton.Click
 
         If SelectedFolders.Items.Count = 0 Then
             MessageBox.Show("You need to select at least 1 folder!")
@@ -322,7 +322,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub SenseBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ManilaBack.Click
+    Private Sub ManilaBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ManilaBack.Click
         ManilaBack.Checked = Not ManilaBack.Checked
 
         If TodayBack.Checked = False And ManilaBack.Checked = False And S2U2.Checked = False Then
@@ -376,10 +376,10 @@ Public Class Form1
 
     Private Sub FolderList_ItemCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.ItemCheckEventArgs) Handles FolderList.ItemCheck
         Dim i As Integer
-        Dim CurrFolder As String = "\"
+        Dim Separator As String = "\"
         Dim mylistitem As ListViewItem
 
-        If FullPath = "\" Then CurrFolder = ""
+        If FullPath = "\" Then Separator = ""
 
         ' DirectoryList pre-checks folders already in SelectedFolders before it adds them to
         ' FolderList, which raises no ItemCheck, so a restored check mark adds no folder a second
@@ -396,14 +396,14 @@ Public Class Form1
                 ' to be tested.
                 If e.CurrentValue = CheckState.Checked Then
                     For i = 0 To SelectedFolders.Items.Count - 1
-                        If SelectedFolders.Items.Item(i).Text = FullPath & CurrFolder & FolderList.Items.Item(e.Index).Text Then
+                        If SelectedFolders.Items.Item(i).Text = FullPath & Separator & FolderList.Items.Item(e.Index).Text Then
                             SelectedFolders.Items.Remove(SelectedFolders.Items.Item(i))
                             FoldersChanged = True
                             Exit For
                         End If
                     Next i
                 Else
-                    mylistitem = New ListViewItem(FullPath & CurrFolder & FolderList.Items(e.Index).Text)
+                    mylistitem = New ListViewItem(FullPath & Separator & FolderList.Items(e.Index).Text)
                     SelectedFolders.Items.Add(mylistitem)
                     FoldersChanged = True
                 End If
@@ -426,7 +426,7 @@ Public Class Form1
     End Sub
 
     Private Sub ScheduleButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ScheduleButton.Click
-        Dim DateTime As DateTime
+        Dim AddedTime As DateTime
         Dim FileToRun As String = CurrentFolder & "\WaPac.exe"
         Dim Parameters As String = ""
         Dim AlarmTimer As SapScheduler.Scheduler
@@ -437,9 +437,9 @@ Public Class Form1
         ' the state across restarts.
         If ScheduleButton.Text = "Start Schedule" Then
 
-            DateTime = DateTime.Now.AddMinutes(Convert.ToDouble(Minutes.Value))
+            AddedTime = DateTime.Now.AddMinutes(Minutes.Value)
 
-            AlarmTimer = New SapScheduler.Scheduler(DateTime, FileToRun, Parameters)
+            AlarmTimer = New SapScheduler.Scheduler(AddedTime, FileToRun, Parameters)
             Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\WaPaC", "Running", Convert.ToInt16(True), Microsoft.Win32.RegistryValueKind.DWord)
             ScheduleButton.Text = "Stop Schedule"
         Else
